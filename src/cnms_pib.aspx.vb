@@ -118,6 +118,8 @@ Namespace ASP
             classofdata = Request.QueryString("pagetype")
             If classofdata = "机场" Or classofdata = "情报区" Then
                 notamtype = "ADFIR"
+            Else
+                notamtype = "ROUTE"
             End If
             oConn = New OleDbConnection
             oc = New OleDbCommand
@@ -611,7 +613,7 @@ loopfirstart:
 
                     asrcvserial = ds.Tables(0).Rows(pagecount).Item("PRSSD_NOTAM_PK").ToString
                     svc_itema_print = False
-                    If InStr(1, itema_str, asrcvserial) > 0 Then
+                    If InStr(1, itema_str & "//", "//" & asrcvserial & "//") > 0 Then
                         svc_itema_print = True
                     Else
                         itema_str = itema_str & "//" & asrcvserial
@@ -957,7 +959,7 @@ nextlocation:
                                         printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                         Response.Write(printstr)
                                         bxx = False
-                                        If InStr(1, svc_itema_str, tmp_appre_code) > 0 Then
+                                        If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
                                             bxx = True
                                         Else
                                             svc_itema_str = svc_itema_str & "//" & tmp_appre_code
@@ -1024,7 +1026,7 @@ nextlocation:
                                 qline_str = svcrow(rownum2)("item_q")
                                 qlinemy = svcrow(rownum2)("item_a")
                                 bxx = False
-                                If InStr(1, svc_itema_str, tmp_appre_code) > 0 Then
+                                If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
                                     bxx = True
                                 End If
                                 If bxx = False Then
@@ -1107,7 +1109,7 @@ nextlocation:
                                     Response.Write(printstr)
 
                                     bxx = False
-                                    If InStr(1, svc_itema_str, tmp_appre_code) > 0 Then
+                                    If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
                                         bxx = True
                                     Else
                                         svc_itema_str = svc_itema_str & "//" & tmp_appre_code
@@ -1199,7 +1201,7 @@ nextlocation:
                                 printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                 Response.Write(printstr)
                                 bxx = False
-                                If InStr(1, svc_itema_str, tmp_appre_code) > 0 Then
+                                If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
                                     bxx = True
                                 Else
                                     svc_itema_str = svc_itema_str & "//" & tmp_appre_code
