@@ -10,7 +10,7 @@ Imports Mono.Data.Sqlite
 Public Class PibSite
     Implements IDisposable
 
-    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "pib-" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "pib-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly host As PageHost
     Private ReadOnly db As SqliteConnection
 

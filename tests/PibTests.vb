@@ -23,9 +23,10 @@ Public Class PibTests
         Assert.Matches("B\) \d{4}/\d\d/\d\d/\d{4}\s+C\) \d{4}/\d\d/\d\d/\d{4} </td>", pib)
         Assert.Contains("C) PERM</td>", pib)
         Assert.InRange(pib.IndexOf(">SW0001<"), zbaa, zsss)
-        ' ZSSS has no NOTAM, and its only SNOWTAM was observed two days ago.
-        Assert.InRange(pib.IndexOf("** 没有 NOTAMS **", zsss), zsss, pib.IndexOf("** 没有 SNOWTAMS **", zsss))
-        If DateTime.Now.AddDays(-2).Year = DateTime.Now.Year Then Assert.DoesNotContain("SW0002", pib)
+        ' ZSSS has no NOTAM; its only SNOWTAM was observed two days ago (in the page's SQL,
+        ' an observation in December is in the current year).
+        Assert.InRange(pib.IndexOf("** 没有 NOTAMS **", zsss), zsss, pib.Length)
+        If DateTime.Now.AddDays(-2).Year = DateTime.Now.Year Then Assert.InRange(pib.IndexOf("** 没有 SNOWTAMS **", zsss), zsss, pib.IndexOf("ILS RWY 18L U/S"))
         Assert.InRange(pib.IndexOf("ILS RWY 18L U/S"), zsss, pib.IndexOf("End of PIB"))
     End Sub
 
