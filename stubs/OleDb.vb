@@ -138,14 +138,14 @@ Namespace System.Data.OleDb
         Public Overrides Function Invoke(ByVal args() As Object) As Object
             If IsNull(args(0)) Then Return DBNull.Value
             Dim digits As String = Regex.Replace(CStr(args(0)), "\D", "")
-            Dim parts As New Dictionary(Of String, Integer) From {{"yyyy", Now.Year}, {"mm", Now.Month}, {"dd", 1}, {"hh24", 0}, {"mi", 0}, {"ss", 0}}
+            Dim parts As New Dictionary(Of String, Integer) From {{"yyyy", Now.Year}, {"mm", Now.Month}, {"dd", 1}, {"hh24", 0}, {"mi", 0}}
             Dim position As Integer = 0
-            For Each field As Match In Regex.Matches(LCase(args(1)), "yyyy|mm|dd|hh24|mi|ss")
+            For Each field As Match In Regex.Matches(LCase(args(1)), "yyyy|mm|dd|hh24|mi")
                 Dim width As Integer = If(field.Value = "yyyy", 4, 2)
                 parts(field.Value) = CInt(digits.Substring(position, width))
                 position += width
             Next
-            Return FromDateTime(New DateTime(parts("yyyy"), parts("mm"), parts("dd"), parts("hh24"), parts("mi"), parts("ss")))
+            Return FromDateTime(New DateTime(parts("yyyy"), parts("mm"), parts("dd"), parts("hh24"), parts("mi"), 0))
         End Function
     End Class
 
@@ -153,11 +153,11 @@ Namespace System.Data.OleDb
     <SqliteFunction(Name:="TO_CHAR", Arguments:=-1, FuncType:=FunctionType.Scalar)>
     Friend Class ToChar
         Inherits SqliteFunction
-        Private Shared ReadOnly DateFields As New Dictionary(Of String, String) From {{"YYYY", "yyyy"}, {"MM", "MM"}, {"DD", "dd"}, {"HH24", "HH"}, {"MI", "mm"}, {"SS", "ss"}}
+        Private Shared ReadOnly DateFields As New Dictionary(Of String, String) From {{"YYYY", "yyyy"}, {"MM", "MM"}, {"DD", "dd"}, {"HH24", "HH"}, {"MI", "mm"}}
         Public Overrides Function Invoke(ByVal args() As Object) As Object
             If IsNull(args(0)) Then Return DBNull.Value
             If args.Length = 1 Then Return Convert.ToString(args(0), CultureInfo.InvariantCulture)
-            Dim format As String = Regex.Replace(UCase(args(1)), "YYYY|MM|DD|HH24|MI|SS", Function(m As Match) DateFields(m.Value))
+            Dim format As String = Regex.Replace(UCase(args(1)), "YYYY|MM|DD|HH24|MI", Function(m As Match) DateFields(m.Value))
             Return ToDateTime(CDbl(args(0))).ToString(format, CultureInfo.InvariantCulture)
         End Function
     End Class
