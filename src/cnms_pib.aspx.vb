@@ -125,6 +125,7 @@ Namespace ASP
             oc = New OleDbCommand
             oConn.ConnectionString = "Provider=MSDAORA.1;Password=YOUR_PASSWORD;User ID=notam_admin;Data Source=cnmspub"
             oConn.Open()
+            Try
 
             '******************************************************************************************
             location_str = Trim(Request.QueryString("airport_code")) & Trim(Request.QueryString("fir_code"))
@@ -178,10 +179,13 @@ Namespace ASP
             Response.Write(printstr)
             export_tr = "航空资料服务"
             printstr = "			<tr><td width=""100%"" align=""middle""><b>" & Server.HtmlEncode(export_tr) & "</b></td>" & lineseparator
+            Response.Write(printstr)
             export_tr = "航空管理局"
             printstr = "			<tr><td width=""100%"" align=""middle""><b>" & Server.HtmlEncode(export_tr) & "</b></td>" & lineseparator
+            Response.Write(printstr)
             export_tr = "空管局通告室"
             printstr = "			<tr><td width=""100%"" align=""middle""><b>" & Server.HtmlEncode(export_tr) & "</b>" & lineseparator
+            Response.Write(printstr)
             printstr = "				</td></tr>" & lineseparator
             Response.Write(printstr)
             printstr = "		</table>" & lineseparator
@@ -309,6 +313,7 @@ Namespace ASP
 
                 '每一次需要处理的条件字符串
                 svc_strsql = ""
+                binclude_ad = False
                 j_airodrome_count = InStr(location_str, "*")
                 j_airodrome_count = j_airodrome_count - 1
                 If j_airodrome_count < 4 Then   '没有机场了 退出循环
@@ -914,6 +919,7 @@ nextlocation:
                             fir_title = strBrkNo & "(" & stra_firloc & ")"
                         Else
                             objReader.Close()
+                            fir_title = strBrkNo
                         End If
 
                         oc.CommandText = " SELECT AERO_CODE , AERO_NAME , AERO_NAME_C , AERO_NAME_E FROM aero_fir_ln_v WHERE FIR_CODE = '" & SqlQuote(strBrkNo) & "' ORDER BY AERO_CODE"
@@ -1178,6 +1184,7 @@ nextlocation:
                                 cell_str = strBrkNo & "(" & stra_firloc & ")"
                             Else
                                 objReader.Close()
+                                cell_str = strBrkNo
                             End If
                             If svc_printstr = "ALT" Then
                                 cell_str = "备降机场:" & cell_str
@@ -1260,7 +1267,9 @@ nextlocation:
             End If
             printstr = "			<p align=""center""><b><i><font face=""MS Sans Serif"" size=""4"">End of PIB</font></i></b></p>" & lineseparator
             Response.Write(printstr)
-            oConn.Close()
+            Finally
+                oConn.Close()
+            End Try
 
         End Sub
     End Class

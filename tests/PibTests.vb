@@ -42,6 +42,9 @@ Public Class PibTests
         Assert.Equal(2, Split(pib, "ILS RWY 18L U/S").Length)
         Assert.InRange(pib.LastIndexOf("(详情见上面)"), pib.IndexOf("ILS RWY 18L U/S"), pib.Length)
         Assert.InRange(pib.IndexOf("FIR SVC"), pib.LastIndexOf("(详情见上面)"), pib.Length)
+        ' An aerodrome after a FIR: its SNOWTAMs are its own, not those of the FIR's last aerodrome.
+        pib = site.Page("pagetype=情报区&fir_code=ZBPEFIR*ZSSSAD*&notamtype=01&notamdesc=01100")
+        Assert.DoesNotContain(">SW0001<", pib.Substring(pib.IndexOf("<b>ZSSS(上海/虹桥)</b>")))
     End Sub
 
     <Fact>
