@@ -30,7 +30,7 @@ Namespace ASP
 
         Public Sub pib_html()
             Dim notamtype, location_code, tmp_appre_code As String
-            Dim telex_serial, brkno_str_tape, brkno As String
+            Dim telex_serial, brkno As String
             Dim rownum, i As Integer
             Dim rownum2 As Integer
             Dim export_title As String
@@ -87,7 +87,6 @@ Namespace ASP
             Dim svc_counter As Short
             Dim vtable As DataTable
             Dim qline_str, itemb, itemc, svc_body As String
-            Dim tmp_appre_ode_int As Integer
             Dim bxx As Boolean
             Dim svc_itema_print As Boolean
             Dim svc_senddata As Boolean
@@ -562,8 +561,7 @@ loopfirstart:
 
                     printstr = "			<tr><td width=""9%"" height=""16""><p align=""center""></p></td>" & lineseparator
                     Response.Write(printstr)
-                    brkno_str_tape = ds.Tables(0).Rows(pagecount).Item("NOF").Trim
-                    brkno = brkno_str_tape
+                    brkno = ds.Tables(0).Rows(pagecount).Item("NOF").Trim
                     col_str = ds.Tables(0).Rows(pagecount).Item("NOTAM_SERIES").Trim
                     brkno = brkno & col_str
                     printstr = "				<td width=""3%"" height=""16""><p align=""center"">" & col_str & "</p></td>" & lineseparator
@@ -601,12 +599,12 @@ loopfirstart:
                     If tmp_appre_code <> "" And telex_serial <> "" And col1_str <> "" Then
                         If Request.QueryString("tapeflag") = "true" Then
                             Response.Write("<script language=javascript>" & lineseparator)
-                            Response.Write("if ( parent.right.DGNENGIN1.BufferRelationship (" & tmp_appre_code & "," & telex_serial & "," & col1_str & ",4,83)==true)" & vbCr & vbLf)
+                            Response.Write("if ( parent.right.DGNENGIN1.BufferRelationship (" & tmp_appre_code & "," & telex_serial & "," & col1_str & ",4,83)==true)" & lineseparator)
                             Response.Write("{" & lineseparator)
-                            Response.Write("document.write(""" & printstr & "</td>" & """" & ");" & vbCr & vbLf)
+                            Response.Write("document.write(""" & printstr & "</td>" & """" & ");" & lineseparator)
                             Response.Write("}" & lineseparator)
                             Response.Write("else {" & lineseparator)
-                            Response.Write("document.write(""" & printstr & "*" & "</td>" & """" & ");" & vbCr & vbLf)
+                            Response.Write("document.write(""" & printstr & "*" & "</td>" & """" & ");" & lineseparator)
                             Response.Write("}" & lineseparator)
                             Response.Write("</script>" & lineseparator)
                         Else
@@ -701,13 +699,13 @@ loopfirstart:
                         col_str = col_str.Replace(vbCrLf, "<br>")
                         col_str = col_str.Replace(vbLf, "<br>")
 
-                        col_str = System.Text.RegularExpressions.Regex.Replace(col_str, "N\s?(\d+)\s?E\s?(\d+)", "<a onclick=locate(${1},${2},93713) href='#" & notam_no & "'>N${1}E${2}</a>")
+                        col_str = Regex.Replace(col_str, "N\s?(\d+)\s?E\s?(\d+)", "<a onclick=locate(${1},${2},93713) href='#" & notam_no & "'>N${1}E${2}</a>")
 
-                        col_str = System.Text.RegularExpressions.Regex.Replace(col_str, "E\s?(\d+)\s?N\s?(\d+)", "<a onclick=locate(${2},${1},93713) href='#" & notam_no & "'>E${1}N${2}</a>")
+                        col_str = Regex.Replace(col_str, "E\s?(\d+)\s?N\s?(\d+)", "<a onclick=locate(${2},${1},93713) href='#" & notam_no & "'>E${1}N${2}</a>")
 
-                        col_str = System.Text.RegularExpressions.Regex.Replace(col_str, "(\d+)\s?N\s?(\d+)\s?E", "<a onclick=locate(${1},${2},93713) href='#" & notam_no & "'>${1}N${2}E</a>")
+                        col_str = Regex.Replace(col_str, "(\d+)\s?N\s?(\d+)\s?E", "<a onclick=locate(${1},${2},93713) href='#" & notam_no & "'>${1}N${2}E</a>")
 
-                        col_str = System.Text.RegularExpressions.Regex.Replace(col_str, "N(\d+)\.(\d+)\s?E(\d+)\.(\d+)", "<a onclick=locate(${1},${3},93713) href='#" & notam_no & "'>N${1}.${2}E${3}.${4}</a>")
+                        col_str = Regex.Replace(col_str, "N(\d+)\.(\d+)\s?E(\d+)\.(\d+)", "<a onclick=locate(${1},${3},93713) href='#" & notam_no & "'>N${1}.${2}E${3}.${4}</a>")
 
                         printstr = "				<td width=""78%"" colspan=""2"" height=""15"">E) " & col_str & "</td>" & lineseparator
                         Response.Write(printstr)
@@ -718,10 +716,8 @@ loopfirstart:
                         '输出E ITEMS 完毕
 
 
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_F_LOWER").Trim
-                        tmp_appre_code = col_str
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_G_UPPER").Trim
-                        telex_serial = col_str
+                        tmp_appre_code = ds.Tables(0).Rows(pagecount).Item("ITEM_F_LOWER").Trim
+                        telex_serial = ds.Tables(0).Rows(pagecount).Item("ITEM_G_UPPER").Trim
                         If Not (tmp_appre_code = "NULL") And Not (telex_serial = "NULL") Then
                             printstr = "				<td width=""26%"" height=""16"">F) " & tmp_appre_code & space_str & " G) " & telex_serial & "</td>" & lineseparator
                             Response.Write(printstr)
@@ -953,8 +949,7 @@ nextlocation:
                                     For rownum2 = 0 To krecordcount - 1
                                         printstr = "			<tr><td width=""9%"" height=""16""><p align=""center""></p></td>" & lineseparator
                                         Response.Write(printstr)
-                                        tmp_appre_ode_int = CInt(afirrows(rownum2)("PRSSD_SVC_PK"))
-                                        tmp_appre_code = tmp_appre_ode_int.ToString
+                                        tmp_appre_code = afirrows(rownum2)("PRSSD_SVC_PK").ToString
                                         telex_serial = afirrows(rownum2)("svc_no")
                                         qline_str = afirrows(rownum2)("item_q")
                                         qlinemy = afirrows(rownum2)("item_a")
@@ -1026,8 +1021,7 @@ nextlocation:
                             krecordcount = svcrow.Length
                             bairodrome = False
                             For rownum2 = 0 To krecordcount - 1
-                                tmp_appre_ode_int = CInt(svcrow(rownum2)("PRSSD_SVC_PK"))
-                                tmp_appre_code = tmp_appre_ode_int.ToString()
+                                tmp_appre_code = svcrow(rownum2)("PRSSD_SVC_PK").ToString
                                 telex_serial = svcrow(rownum2)("svc_no")
                                 qline_str = svcrow(rownum2)("item_q")
                                 qlinemy = svcrow(rownum2)("item_a")
@@ -1103,8 +1097,7 @@ nextlocation:
                                 For rownum2 = 0 To krecordcount - 1
                                     printstr = "			<tr><td width=""9%"" height=""16""><p align=""center""></p></td>" & lineseparator
                                     Response.Write(printstr)
-                                    tmp_appre_ode_int = CInt(svcrow(rownum2)("PRSSD_SVC_PK"))
-                                    tmp_appre_code = tmp_appre_ode_int.ToString
+                                    tmp_appre_code = svcrow(rownum2)("PRSSD_SVC_PK").ToString
                                     telex_serial = svcrow(rownum2)("svc_no")
                                     qline_str = svcrow(rownum2)("item_q")
                                     qlinemy = svcrow(rownum2)("item_a")
@@ -1197,8 +1190,7 @@ nextlocation:
                             For rownum2 = 0 To krecordcount - 1
                                 printstr = "			<tr><td width=""9%"" height=""16""><p align=""center""></p></td>" & lineseparator
                                 Response.Write(printstr)
-                                tmp_appre_ode_int = CInt(svcrow(rownum2)("PRSSD_SVC_PK"))
-                                tmp_appre_code = tmp_appre_ode_int.ToString
+                                tmp_appre_code = svcrow(rownum2)("PRSSD_SVC_PK").ToString
                                 telex_serial = svcrow(rownum2)("svc_no")
                                 qline_str = svcrow(rownum2)("item_q")
                                 qlinemy = svcrow(rownum2)("item_a")
