@@ -43,7 +43,7 @@ Namespace ASP
             Dim col_str As String
             Dim col1_str As String
             Dim notam_no As String
-            Dim qlinemy As String
+            Dim itema As String
             Dim itemc_date As String
             Dim itemc_date_aux As String
             Dim itemb_date As String
@@ -78,7 +78,7 @@ Namespace ASP
             Dim icount As Short
             Dim classofdata As String
             Dim qline_purpose As String
-            Dim qlien_traffic As String
+            Dim qline_traffic As String
             Dim qline_safety As String
             Dim qseries_lowerlimit As String
             Dim qseries_upperlimit As String
@@ -87,21 +87,21 @@ Namespace ASP
             Dim svc_counter As Short
             Dim vtable As DataTable
             Dim qline_str, itemb, itemc, svc_body As String
-            Dim bxx As Boolean
-            Dim svc_itema_print As Boolean
+            Dim bsvc_shown As Boolean
+            Dim bnotam_shown As Boolean
             Dim svc_senddata As Boolean
             Dim svc_printstr As String
             Dim svc_senddata_aec As String
             Dim svc_senddata_fir As String
-            Dim asrcvserial As String
+            Dim notam_key As String
             Dim nowtime As String
             Dim nowtime_md As String
             Dim ls_end_limit As String
             Dim stringdate As String
             Dim previous_location As String
             Dim firnational_code As String
-            Dim itema_str As String
-            Dim svc_itema_str As String
+            Dim shown_notam_keys As String
+            Dim shown_svc_keys As String
             Dim itemc_showall As String
             Dim space_str As String
             Dim user_group_code As String
@@ -293,7 +293,7 @@ Namespace ASP
             bairodrome_cell_show = True
             firnational_code = "ZBBB"
             itemc_showall = "(详情见上面)"
-            svc_itema_print = False
+            bnotam_shown = False
             space_str = "　　　　　　"
             printstr = "			<p align=""center""><b>" & strBZMComment & "</b></p>" & lineseparator
             Response.Write(printstr)
@@ -443,18 +443,18 @@ loopfirstart:
                 '判断PIB类型为IFR或者VFR
                 If Mid(Trim(Request.QueryString("notamdesc")), 2, 1) = "1" Then
                     export_tr = "IFR"
-                    qlien_traffic = "T"
+                    qline_traffic = "T"
                 Else
-                    qlien_traffic = "F"
+                    qline_traffic = "F"
                 End If
                 If Mid(Trim(Request.QueryString("notamdesc")), 3, 1) = "1" Then
                     qline_purpose = "T"
                 Else
                     qline_purpose = "F"
                 End If
-                If qline_purpose.Trim = "T" And Not (qlien_traffic.Trim = "T") Then
+                If qline_purpose.Trim = "T" And Not (qline_traffic.Trim = "T") Then
                     svc_strsql = svc_strsql & " AND instr(nvl(TRAFFIC,'IV'), 'V') <> 0 "
-                ElseIf qlien_traffic.Trim = "T" And Not (qline_purpose.Trim = "T") Then
+                ElseIf qline_traffic.Trim = "T" And Not (qline_purpose.Trim = "T") Then
                     svc_strsql = svc_strsql & " AND instr(nvl(TRAFFIC,'IV'), 'I') <> 0 "
                 End If
 
@@ -614,14 +614,14 @@ loopfirstart:
                         Response.Write(printstr & "</td>" & lineseparator)
                     End If
 
-                    asrcvserial = ds.Tables(0).Rows(pagecount).Item("PRSSD_NOTAM_PK").ToString
-                    svc_itema_print = False
-                    If InStr(1, itema_str & "//", "//" & asrcvserial & "//") > 0 Then
-                        svc_itema_print = True
+                    notam_key = ds.Tables(0).Rows(pagecount).Item("PRSSD_NOTAM_PK").ToString
+                    bnotam_shown = False
+                    If InStr(1, shown_notam_keys & "//", "//" & notam_key & "//") > 0 Then
+                        bnotam_shown = True
                     Else
-                        itema_str = itema_str & "//" & asrcvserial
+                        shown_notam_keys = shown_notam_keys & "//" & notam_key
                     End If
-                    If svc_itema_print Then
+                    If bnotam_shown Then
                         printstr = "				<td width=""76%"" height=""16""> " & itemc_showall & "</td>" & lineseparator
                         Response.Write(printstr)
                         printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & _
@@ -864,7 +864,7 @@ nextlocation:
             Dim strOutputTime As String
 
             svc_senddata = False
-            svc_itema_str = ""
+            shown_svc_keys = ""
             svc_senddata_aec = ""
             svc_strsql = " nvl(IS_PIB , 'N') = 'Y' and nvl(is_deleted,'N') <> 'Y'"
             strOutputTime = ""
@@ -952,26 +952,26 @@ nextlocation:
                                         tmp_appre_code = afirrows(rownum2)("PRSSD_SVC_PK").ToString
                                         telex_serial = afirrows(rownum2)("svc_no")
                                         qline_str = afirrows(rownum2)("item_q")
-                                        qlinemy = afirrows(rownum2)("item_a")
-                                        svc_printstr = svc_printstr & telex_serial & " " & qlinemy & lineseparator
+                                        itema = afirrows(rownum2)("item_a")
+                                        svc_printstr = svc_printstr & telex_serial & " " & itema & lineseparator
                                         printstr = "				<td width=""10%"" height=""16""><p align=""center"">" & telex_serial & "</p></td>" & lineseparator
                                         Response.Write(printstr)
 
                                         printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                         Response.Write(printstr)
-                                        bxx = False
-                                        If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
-                                            bxx = True
+                                        bsvc_shown = False
+                                        If InStr(1, shown_svc_keys & "//", "//" & tmp_appre_code & "//") > 0 Then
+                                            bsvc_shown = True
                                         Else
-                                            svc_itema_str = svc_itema_str & "//" & tmp_appre_code
+                                            shown_svc_keys = shown_svc_keys & "//" & tmp_appre_code
                                         End If
-                                        If bxx Then
+                                        If bsvc_shown Then
                                             svc_printstr = svc_printstr & itemc_showall & lineseparator & lineseparator
                                             printstr = "				<td width=""76%"" height=""16""> " & itemc_showall & "</td>" & lineseparator
                                             Response.Write(printstr)
                                             printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                             Response.Write(printstr)
-                                            printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                            printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                             Response.Write(printstr)
                                             printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                             Response.Write(printstr)
@@ -987,7 +987,7 @@ nextlocation:
 
                                             printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                             Response.Write(printstr)
-                                            printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                            printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                             Response.Write(printstr)
                                             printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                             Response.Write(printstr)
@@ -1024,13 +1024,13 @@ nextlocation:
                                 tmp_appre_code = svcrow(rownum2)("PRSSD_SVC_PK").ToString
                                 telex_serial = svcrow(rownum2)("svc_no")
                                 qline_str = svcrow(rownum2)("item_q")
-                                qlinemy = svcrow(rownum2)("item_a")
-                                bxx = False
-                                If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
-                                    bxx = True
+                                itema = svcrow(rownum2)("item_a")
+                                bsvc_shown = False
+                                If InStr(1, shown_svc_keys & "//", "//" & tmp_appre_code & "//") > 0 Then
+                                    bsvc_shown = True
                                 End If
-                                If bxx = False Then
-                                    svc_itema_str = svc_itema_str & "//" & tmp_appre_code
+                                If bsvc_shown = False Then
+                                    shown_svc_keys = shown_svc_keys & "//" & tmp_appre_code
                                     If bairodrome = False Then
                                         cell_str = "			<p align=""center""><b>" & fir_title & "</b></p>" & lineseparator
                                         Response.Write(cell_str)
@@ -1040,7 +1040,7 @@ nextlocation:
                                     End If
                                     printstr = "			<tr><td width=""9%"" height=""16""><p align=""center""></p></td>" & lineseparator
                                     Response.Write(printstr)
-                                    svc_senddata_fir = svc_senddata_fir & telex_serial & " " & qlinemy & lineseparator
+                                    svc_senddata_fir = svc_senddata_fir & telex_serial & " " & itema & lineseparator
                                     printstr = "				<td width=""10%"" height=""16""><p align=""center"">" & telex_serial & "</p></td>" & lineseparator
                                     Response.Write(printstr)
                                     printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
@@ -1054,7 +1054,7 @@ nextlocation:
 
                                     printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                     Response.Write(printstr)
-                                    printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                    printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                     Response.Write(printstr)
                                     printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                     Response.Write(printstr)
@@ -1100,27 +1100,27 @@ nextlocation:
                                     tmp_appre_code = svcrow(rownum2)("PRSSD_SVC_PK").ToString
                                     telex_serial = svcrow(rownum2)("svc_no")
                                     qline_str = svcrow(rownum2)("item_q")
-                                    qlinemy = svcrow(rownum2)("item_a")
-                                    svc_senddata_aec = svc_senddata_aec & telex_serial & " " & qlinemy & lineseparator
+                                    itema = svcrow(rownum2)("item_a")
+                                    svc_senddata_aec = svc_senddata_aec & telex_serial & " " & itema & lineseparator
                                     printstr = "				<td width=""10%"" height=""16""><p align=""center"">" & telex_serial & "</p></td>" & lineseparator
                                     Response.Write(printstr)
                                     printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                     Response.Write(printstr)
 
-                                    bxx = False
-                                    If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
-                                        bxx = True
+                                    bsvc_shown = False
+                                    If InStr(1, shown_svc_keys & "//", "//" & tmp_appre_code & "//") > 0 Then
+                                        bsvc_shown = True
                                     Else
-                                        svc_itema_str = svc_itema_str & "//" & tmp_appre_code
+                                        shown_svc_keys = shown_svc_keys & "//" & tmp_appre_code
                                     End If
-                                    If bxx Then
+                                    If bsvc_shown Then
                                         svc_senddata_aec = svc_senddata_aec & itemc_showall & lineseparator & lineseparator
 
                                         printstr = "				<td width=""76%"" height=""16""> " & itemc_showall & "</td>" & lineseparator
                                         Response.Write(printstr)
                                         printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                         Response.Write(printstr)
-                                        printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                        printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                         Response.Write(printstr)
                                         printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                         Response.Write(printstr)
@@ -1135,7 +1135,7 @@ nextlocation:
 
                                         printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                         Response.Write(printstr)
-                                        printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                        printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                         Response.Write(printstr)
                                         printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                         Response.Write(printstr)
@@ -1193,26 +1193,26 @@ nextlocation:
                                 tmp_appre_code = svcrow(rownum2)("PRSSD_SVC_PK").ToString
                                 telex_serial = svcrow(rownum2)("svc_no")
                                 qline_str = svcrow(rownum2)("item_q")
-                                qlinemy = svcrow(rownum2)("item_a")
-                                svc_senddata_aec = svc_senddata_aec & telex_serial & " " & qlinemy & lineseparator
+                                itema = svcrow(rownum2)("item_a")
+                                svc_senddata_aec = svc_senddata_aec & telex_serial & " " & itema & lineseparator
                                 printstr = "				<td width=""10%"" height=""16""><p align=""center"">" & telex_serial & "</p></td>" & lineseparator
                                 Response.Write(printstr)
                                 printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                 Response.Write(printstr)
-                                bxx = False
-                                If InStr(1, svc_itema_str & "//", "//" & tmp_appre_code & "//") > 0 Then
-                                    bxx = True
+                                bsvc_shown = False
+                                If InStr(1, shown_svc_keys & "//", "//" & tmp_appre_code & "//") > 0 Then
+                                    bsvc_shown = True
                                 Else
-                                    svc_itema_str = svc_itema_str & "//" & tmp_appre_code
+                                    shown_svc_keys = shown_svc_keys & "//" & tmp_appre_code
                                 End If
-                                If bxx Then
+                                If bsvc_shown Then
                                     svc_senddata_aec = svc_senddata_aec & itemc_showall & lineseparator & lineseparator
 
                                     printstr = "				<td width=""76%"" height=""16""> " & itemc_showall & "</td>" & lineseparator
                                     Response.Write(printstr)
                                     printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                     Response.Write(printstr)
-                                    printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                    printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                     Response.Write(printstr)
                                     printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                     Response.Write(printstr)
@@ -1226,7 +1226,7 @@ nextlocation:
                                     Response.Write(printstr)
                                     printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & lineseparator
                                     Response.Write(printstr)
-                                    printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & qlinemy & "</td>" & lineseparator
+                                    printstr = "				<td width=""10%"" height=""16"" align=""center"" valign=""top"" >" & itema & "</td>" & lineseparator
                                     Response.Write(printstr)
                                     printstr = "			    <td width=""7%"" height=""16""></td>" & lineseparator
                                     Response.Write(printstr)
