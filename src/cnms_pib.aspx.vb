@@ -37,7 +37,7 @@ Namespace ASP
             Dim export_tr As String
             Dim export_date As String
             Dim location_str As String  ' location要处理的字符串(机场，fir，sigmet，area，tma，ats，upper空域)(每次处理3或4位)
-            Dim location_2char As String '当前处理的代码，用于判断机场或FIR
+            Dim current_location As String '当前处理的代码，用于判断机场或FIR
             Dim location_type As String
             Dim pagecount As Short
             Dim col_str As String
@@ -61,7 +61,7 @@ Namespace ASP
             Dim bfirrecord As Boolean
             Dim bsnowtamrecord As Boolean
             Dim i_airodrome_count As Integer
-            Dim j_airodrome_count As Integer
+            Dim code_length As Integer
             Dim stra_firloc As String
             Dim fir_title As String
             Dim foa_airode_code As String
@@ -105,8 +105,8 @@ Namespace ASP
             Dim itemc_showall As String
             Dim space_str As String
             Dim user_group_code As String
-            Dim strBrkNoAndSerial As String
-            Dim strBrkNo As String
+            Dim svc_location_str As String
+            Dim svc_location As String
 
             user_group_code = Trim(Request.QueryString("notamtype"))
             If Mid(user_group_code, 2, 1) = "1" Then
@@ -132,20 +132,20 @@ Namespace ASP
             location_code = Trim(Request.QueryString("airport_code")) & Trim(Request.QueryString("fir_code"))
             tmp_appre_code = ""
             For i = 0 To location_code.Length
-                j_airodrome_count = InStr(location_str, "*")
-                j_airodrome_count = j_airodrome_count - 1
-                If j_airodrome_count < 4 Then
+                code_length = InStr(location_str, "*")
+                code_length = code_length - 1
+                If code_length < 4 Then
                     Exit For
                 End If
-                location_2char = Left(location_str, j_airodrome_count)
-                location_str = Mid(location_str, j_airodrome_count + 2)
+                current_location = Left(location_str, code_length)
+                location_str = Mid(location_str, code_length + 2)
                 '将FIR的后2位'IR'去掉
-                If location_2char Like "*IR" Then
-                    location_2char = Left(location_2char, 4)
-                    tmp_appre_code = tmp_appre_code & location_2char & "/"
+                If current_location Like "*IR" Then
+                    current_location = Left(current_location, 4)
+                    tmp_appre_code = tmp_appre_code & current_location & "/"
                 Else
-                    location_2char = Left(location_2char, 4)
-                    tmp_appre_code = tmp_appre_code & location_2char & "/"
+                    current_location = Left(current_location, 4)
+                    tmp_appre_code = tmp_appre_code & current_location & "/"
                 End If
             Next
 
@@ -313,13 +313,13 @@ Namespace ASP
                 '每一次需要处理的条件字符串
                 svc_strsql = ""
                 binclude_ad = False
-                j_airodrome_count = InStr(location_str, "*")
-                j_airodrome_count = j_airodrome_count - 1
-                If j_airodrome_count < 4 Then   '没有机场了 退出循环
+                code_length = InStr(location_str, "*")
+                code_length = code_length - 1
+                If code_length < 4 Then   '没有机场了 退出循环
                     Exit For
                 End If
                 If bairodrome_cell_show Then
-                    location_2char = firnational_code
+                    current_location = firnational_code
                     svc_strsql = " nof = '" & firnational_code & "' AND (substr(Q_CODE , 3 , 2) = 'TT' OR (ITEM_Q = '" & firnational_code & "' AND ITEM_A = '" & firnational_code & "'))"
                     location_type = "FIR"
                     bairodrome_check = False
@@ -329,7 +329,7 @@ Namespace ASP
                     If objReader.Read Then
                         stra_firloc = objReader.GetValue(0).ToString
                         objReader.Close()
-                        cell_str = "			<p align=""center""><b>" & location_2char & "(" & stra_firloc & ")</b></p>" & lineseparator
+                        cell_str = "			<p align=""center""><b>" & current_location & "(" & stra_firloc & ")</b></p>" & lineseparator
                     Else
                         objReader.Close()
                         GoTo nextrowget
@@ -337,31 +337,31 @@ Namespace ASP
                     GoTo loopfirstart
                 End If
                 '开始每一条航路的处理
-                location_2char = Left(location_str, j_airodrome_count)
-                location_str = Mid(location_str, j_airodrome_count + 2)
+                current_location = Left(location_str, code_length)
+                location_str = Mid(location_str, code_length + 2)
 
-                If location_2char Like "*IR" Then
+                If current_location Like "*IR" Then
                     location_type = "FIR"
-                    location_2char = Left(location_2char, 4)
-                    svc_strsql = " (NVL(trim(Range) , '?') = '?' OR instr(Range , 'E') > 0 OR instr(Range , 'W') > 0 ) AND ((( (Item_Q = '" & SqlQuote(location_2char) & _
-                        "') OR (Substr(Item_Q,-2)='XX' AND INSTR(ITEM_A,'" & SqlQuote(location_2char) & _
-                        "')<>0 ) OR (Substr(ITEM_A , -2 , 2)='XX' AND Substr(ITEM_A , 1 , 1) = Substr('" & SqlQuote(location_2char) & "' , 1 , 1)) )) "
+                    current_location = Left(current_location, 4)
+                    svc_strsql = " (NVL(trim(Range) , '?') = '?' OR instr(Range , 'E') > 0 OR instr(Range , 'W') > 0 ) AND ((( (Item_Q = '" & SqlQuote(current_location) & _
+                        "') OR (Substr(Item_Q,-2)='XX' AND INSTR(ITEM_A,'" & SqlQuote(current_location) & _
+                        "')<>0 ) OR (Substr(ITEM_A , -2 , 2)='XX' AND Substr(ITEM_A , 1 , 1) = Substr('" & SqlQuote(current_location) & "' , 1 , 1)) )) "
                     If notamtype = "ADFIR" Then
-                        svc_strsql = svc_strsql & " AND ( (ITEM_Q = ITEM_A) or (Substr(Item_Q,-2)='XX' AND INSTR(ITEM_A,'" & SqlQuote(location_2char) & "')<>0) ) "
+                        svc_strsql = svc_strsql & " AND ( (ITEM_Q = ITEM_A) or (Substr(Item_Q,-2)='XX' AND INSTR(ITEM_A,'" & SqlQuote(current_location) & "')<>0) ) "
                     End If
                     svc_strsql = svc_strsql & ")"
-                    oc.CommandText = "select NAME_LOC from area where code = '" & SqlQuote(location_2char) & "' and AREA_TYPE = 'FIR' AND rownum = 1 "
+                    oc.CommandText = "select NAME_LOC from area where code = '" & SqlQuote(current_location) & "' and AREA_TYPE = 'FIR' AND rownum = 1 "
                     objReader = oc.ExecuteReader
                     If objReader.Read Then
                         stra_firloc = objReader.GetValue(0).ToString
                         objReader.Close()
-                        cell_str = "			<p align=""center""><b>" & location_2char & "(" & stra_firloc & ")</b></p>" & lineseparator
+                        cell_str = "			<p align=""center""><b>" & current_location & "(" & stra_firloc & ")</b></p>" & lineseparator
                     Else
                         objReader.Close()
                         GoTo nextrowget
                     End If
 
-                    oc.CommandText = " SELECT AERO_CODE , AERO_NAME , AERO_NAME_C , AERO_NAME_E FROM aero_fir_ln_v WHERE FIR_CODE = '" & SqlQuote(location_2char) & "' ORDER BY AERO_CODE"
+                    oc.CommandText = " SELECT AERO_CODE , AERO_NAME , AERO_NAME_C , AERO_NAME_E FROM aero_fir_ln_v WHERE FIR_CODE = '" & SqlQuote(current_location) & "' ORDER BY AERO_CODE"
                     foa.SelectCommand = oc
                     fds.Reset()
                     foa.Fill(fds, "FIRIncludeAD")
@@ -392,38 +392,38 @@ loopfirincludead:   '输出机场列表的NOTAM
                     '以上是航路的情报区情况
                 Else
                     '航路上是机场 另外处理
-                    If Right(location_2char, 2) = "AD" Then
+                    If Right(current_location, 2) = "AD" Then
                         location_type = "AD"
-                        location_2char = Left(location_2char, 4)
-                        svc_strsql = " instr(Item_A , '" & SqlQuote(location_2char) & "') <> 0  AND Substr(Item_Q,- 2) <> 'XX' and Item_A <> Item_Q "
+                        current_location = Left(current_location, 4)
+                        svc_strsql = " instr(Item_A , '" & SqlQuote(current_location) & "') <> 0  AND Substr(Item_Q,- 2) <> 'XX' and Item_A <> Item_Q "
                         If notamtype = "ROUTE" Then
                             svc_strsql = svc_strsql & " AND (NVL(trim(Range) , '?') = '?' OR instr(Range , 'A') > 0) "
                         End If
 
-                        oc.CommandText = "select SITE_NAME from SITE where SITE_CODE = '" & SqlQuote(location_2char) & "' AND SITE_TYPE = 'AERODROME' AND rownum = 1 "
+                        oc.CommandText = "select SITE_NAME from SITE where SITE_CODE = '" & SqlQuote(current_location) & "' AND SITE_TYPE = 'AERODROME' AND rownum = 1 "
                         objReader = oc.ExecuteReader
                         If objReader.Read Then
                             stra_firloc = objReader.GetValue(0).ToString
                             objReader.Close()
-                            cell_str = "			<p align=""center""><b>" & location_2char & "(" & stra_firloc & ")</b></p>" & lineseparator
+                            cell_str = "			<p align=""center""><b>" & current_location & "(" & stra_firloc & ")</b></p>" & lineseparator
                         Else
                             objReader.Close()
                             GoTo nextrowget
                         End If
                     Else
                         location_type = "ALTAD"
-                        location_2char = Left(location_2char, 4)
-                        svc_strsql = " instr(Item_A , '" & SqlQuote(location_2char) & "') <> 0  AND Substr(Item_Q,- 2)<> 'XX' and Item_A <> Item_Q "
+                        current_location = Left(current_location, 4)
+                        svc_strsql = " instr(Item_A , '" & SqlQuote(current_location) & "') <> 0  AND Substr(Item_Q,- 2)<> 'XX' and Item_A <> Item_Q "
                         If notamtype = "ROUTE" Then
                             svc_strsql = svc_strsql & " AND (NVL(trim(Range) , '?') = '?' OR instr(Range , 'A') > 0) "
                         End If
 
-                        oc.CommandText = "select SITE_NAME from SITE where SITE_CODE = '" & SqlQuote(location_2char) & "' AND SITE_TYPE = 'AERODROME' AND rownum = 1 "
+                        oc.CommandText = "select SITE_NAME from SITE where SITE_CODE = '" & SqlQuote(current_location) & "' AND SITE_TYPE = 'AERODROME' AND rownum = 1 "
                         objReader = oc.ExecuteReader
                         If objReader.Read Then
                             stra_firloc = objReader.GetValue(0).ToString
                             objReader.Close()
-                            cell_str = "			<p align=""center""><b>备降机场:" & location_2char & "(" & stra_firloc & ")</b></p>" & lineseparator
+                            cell_str = "			<p align=""center""><b>备降机场:" & current_location & "(" & stra_firloc & ")</b></p>" & lineseparator
                         Else
                             objReader.Close()
                             GoTo nextrowget
@@ -504,7 +504,7 @@ loopfirstart:
                    "ORDER BY decode(nof , '" & firnational_code & "' , 0 , 1) , NOTAM_SERIES ASC , NOTAM_NO_PART2 DESC , NOTAM_NO_PART1 DESC"
 
                 da.SelectCommand = oc
-                previous_location = location_2char
+                previous_location = current_location
                 ds.Reset()
                 da.Fill(ds, "PIB")
                 bfirrecord = False
@@ -749,7 +749,7 @@ nextrowget:
                 If binclude_ad Then
                     svc_strsql = " Item_A = '" & foa_airode_code & "' "
                 Else
-                    svc_strsql = " Item_A = '" & SqlQuote(location_2char) & "' "
+                    svc_strsql = " Item_A = '" & SqlQuote(current_location) & "' "
                 End If
                 '如果是最新的记录，需要在同一个serial中取最新的一条
                 svc_strsql &= " and RCV_TIME in (select max(nvl(a.RCV_TIME,TO_DATE('190001010100','YYYYMMDDHH24MI'))) from prssd_snowtam a where a.item_a = prssd_snowtam.item_a and nvl(a.is_deleted,'N') <> 'Y' and NVL(a.is_valid,'Y') <> 'N') "
@@ -761,7 +761,7 @@ nextrowget:
 
                 oc.CommandText = "Select 'SW'||SNOWTAM_NO SNOWTAM_NO ,OBSERV_TIME,RWY_DESC,NVL(trim(ITEM_R),'NULL') ITEM_R ,NVL(trim(ITEM_S),'NULL') ITEM_S ,NVL(trim(ITEM_T),'NULL') ITEM_T FROM PRSSD_SNOWTAM  WHERE " & svc_strsql & " AND nvl(is_deleted,'N') <> 'Y' AND  IS_VALID = 'Y' "
                 da.SelectCommand = oc
-                previous_location = location_2char
+                previous_location = current_location
                 ds.Reset()
                 da.Fill(ds, "PIB")
                 krecordcount = ds.Tables(0).Rows.Count
@@ -893,32 +893,32 @@ nextlocation:
             svc_counter = vtable.Rows.Count
             If svc_counter > 0 Then
                 svc_senddata = False
-                strBrkNoAndSerial = Trim(Request.QueryString("airport_code")) & Trim(Request.QueryString("fir_code"))
-                For rownum = 0 To strBrkNoAndSerial.Length
+                svc_location_str = Trim(Request.QueryString("airport_code")) & Trim(Request.QueryString("fir_code"))
+                For rownum = 0 To svc_location_str.Length
                     svc_strsql = ""
-                    j_airodrome_count = InStr(strBrkNoAndSerial, "*")
-                    j_airodrome_count = j_airodrome_count - 1
-                    If j_airodrome_count < 4 Then   '没有机场了 退出循环
+                    code_length = InStr(svc_location_str, "*")
+                    code_length = code_length - 1
+                    If code_length < 4 Then   '没有机场了 退出循环
                         Exit For
                     End If
-                    strBrkNo = Left(strBrkNoAndSerial, j_airodrome_count)
-                    strBrkNoAndSerial = Mid(strBrkNoAndSerial, j_airodrome_count + 2)
+                    svc_location = Left(svc_location_str, code_length)
+                    svc_location_str = Mid(svc_location_str, code_length + 2)
 
-                    If strBrkNo Like "*IR" Then
+                    If svc_location Like "*IR" Then
                         bairodrome = False
-                        strBrkNo = Left(strBrkNo, 4)
-                        oc.CommandText = "select NAME_LOC from area where code = '" & SqlQuote(strBrkNo) & "' and AREA_TYPE = 'FIR' AND rownum = 1 "
+                        svc_location = Left(svc_location, 4)
+                        oc.CommandText = "select NAME_LOC from area where code = '" & SqlQuote(svc_location) & "' and AREA_TYPE = 'FIR' AND rownum = 1 "
                         objReader = oc.ExecuteReader
                         If objReader.Read Then
                             stra_firloc = objReader.GetValue(0).ToString
                             objReader.Close()
-                            fir_title = strBrkNo & "(" & stra_firloc & ")"
+                            fir_title = svc_location & "(" & stra_firloc & ")"
                         Else
                             objReader.Close()
-                            fir_title = strBrkNo
+                            fir_title = svc_location
                         End If
 
-                        oc.CommandText = " SELECT AERO_CODE , AERO_NAME , AERO_NAME_C , AERO_NAME_E FROM aero_fir_ln_v WHERE FIR_CODE = '" & SqlQuote(strBrkNo) & "' ORDER BY AERO_CODE"
+                        oc.CommandText = " SELECT AERO_CODE , AERO_NAME , AERO_NAME_C , AERO_NAME_E FROM aero_fir_ln_v WHERE FIR_CODE = '" & SqlQuote(svc_location) & "' ORDER BY AERO_CODE"
                         foa.SelectCommand = oc
                         fds.Reset()
                         foa.Fill(fds, "FIRIncludeAD")
@@ -1017,7 +1017,7 @@ nextlocation:
 
                             Next
                             svc_senddata_fir = ""
-                            svcrow = vtable.Select("item_q = '" & SqlQuote(strBrkNo) & "'")
+                            svcrow = vtable.Select("item_q = '" & SqlQuote(svc_location) & "'")
                             krecordcount = svcrow.Length
                             bairodrome = False
                             For rownum2 = 0 To krecordcount - 1
@@ -1085,7 +1085,7 @@ nextlocation:
                             End If
                         Else
                             bairodrome_check = False
-                            svcrow = vtable.Select("item_q = '" & SqlQuote(strBrkNo) & "'")
+                            svcrow = vtable.Select("item_q = '" & SqlQuote(svc_location) & "'")
                             krecordcount = svcrow.Length
                             If krecordcount > 0 Then
 
@@ -1162,22 +1162,22 @@ nextlocation:
                             End If
                         End If
                     Else
-                        svc_printstr = Right(strBrkNo, 3)
+                        svc_printstr = Right(svc_location, 3)
                         location_type = "AD"
-                        strBrkNo = Left(strBrkNo, 4)
-                        svcrow = vtable.Select("item_a = '" & SqlQuote(strBrkNo) & "'")
+                        svc_location = Left(svc_location, 4)
+                        svcrow = vtable.Select("item_a = '" & SqlQuote(svc_location) & "'")
                         krecordcount = svcrow.Length
                         If krecordcount > 0 Then
 
-                            oc.CommandText = "select SITE_NAME from SITE where SITE_CODE = '" & SqlQuote(strBrkNo) & "' AND SITE_TYPE = 'AERODROME' AND rownum = 1 "
+                            oc.CommandText = "select SITE_NAME from SITE where SITE_CODE = '" & SqlQuote(svc_location) & "' AND SITE_TYPE = 'AERODROME' AND rownum = 1 "
                             objReader = oc.ExecuteReader
                             If objReader.Read Then
                                 stra_firloc = objReader.GetValue(0).ToString
                                 objReader.Close()
-                                cell_str = strBrkNo & "(" & stra_firloc & ")"
+                                cell_str = svc_location & "(" & stra_firloc & ")"
                             Else
                                 objReader.Close()
-                                cell_str = strBrkNo
+                                cell_str = svc_location
                             End If
                             If svc_printstr = "ALT" Then
                                 cell_str = "备降机场:" & cell_str
