@@ -39,7 +39,7 @@ Namespace ASP
             Dim location_str As String  ' location要处理的字符串(机场，fir，sigmet，area，tma，ats，upper空域)(每次处理3或4位)
             Dim current_location As String '当前处理的代码，用于判断机场或FIR
             Dim location_type As String
-            Dim pagecount As Short
+            Dim row_index As Short
             Dim col_str As String
             Dim col1_str As String
             Dim notam_no As String
@@ -537,20 +537,20 @@ loopfirstart:
                     End If
                 End If
 
-                For pagecount = 0 To ds.Tables("pib").Rows.Count - 1
-                    If pagecount = 0 Then
+                For row_index = 0 To ds.Tables("pib").Rows.Count - 1
+                    If row_index = 0 Then
                         printstr = "		<table border=""0"" cellpadding=""0"" cellspacing=""0"" style=""BORDER-COLLAPSE: collapse"" bordercolor=""#111111"" width=""100%"" id=""AutoNumber4"" height=""62"">" & lineseparator
                         Response.Write(printstr)
 
                     End If
-                    If IsNumeric(ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim) Then
-                        itemc_date_aux = Left(ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim, 2)
+                    If IsNumeric(ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim) Then
+                        itemc_date_aux = Left(ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim, 2)
                         If Val(itemc_date_aux) > 80 Then
-                            itemc_date = "19" & ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim
+                            itemc_date = "19" & ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim
                         Else
-                            itemc_date = "20" & ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim
+                            itemc_date = "20" & ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim
                         End If
-                        If Not (ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim = "PERM") And Not (ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim = "UFN") And Not (ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim = "EST") Then
+                        If Not (ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim = "PERM") And Not (ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim = "UFN") And Not (ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim = "EST") Then
                             If Left(itemc_date, 12) < nowtime Then
                                 GoTo nextrowget2
                             End If
@@ -561,26 +561,26 @@ loopfirstart:
 
                     printstr = "			<tr><td width=""9%"" height=""16""><p align=""center""></p></td>" & lineseparator
                     Response.Write(printstr)
-                    brkno = ds.Tables(0).Rows(pagecount).Item("NOF").Trim
-                    col_str = ds.Tables(0).Rows(pagecount).Item("NOTAM_SERIES").Trim
+                    brkno = ds.Tables(0).Rows(row_index).Item("NOF").Trim
+                    col_str = ds.Tables(0).Rows(row_index).Item("NOTAM_SERIES").Trim
                     brkno = brkno & col_str
                     printstr = "				<td width=""3%"" height=""16""><p align=""center"">" & col_str & "</p></td>" & lineseparator
                     Response.Write(printstr)
-                    col_str = ds.Tables(0).Rows(pagecount).Item("notam_no").Trim
+                    col_str = ds.Tables(0).Rows(row_index).Item("notam_no").Trim
                     notam_no = col_str
                     brkno = brkno & col_str & "..."
-                    If Not ds.Tables(0).Rows(pagecount).Item("latitude") Is DBNull.Value Then
-                        tmp_appre_code = ds.Tables(0).Rows(pagecount).Item("latitude").Trim & "00"
+                    If Not ds.Tables(0).Rows(row_index).Item("latitude") Is DBNull.Value Then
+                        tmp_appre_code = ds.Tables(0).Rows(row_index).Item("latitude").Trim & "00"
                     Else
                         tmp_appre_code = ""
                     End If
-                    If Not ds.Tables(0).Rows(pagecount).Item("longitude") Is DBNull.Value Then
-                        telex_serial = ds.Tables(0).Rows(pagecount).Item("longitude").Trim & "00"
+                    If Not ds.Tables(0).Rows(row_index).Item("longitude") Is DBNull.Value Then
+                        telex_serial = ds.Tables(0).Rows(row_index).Item("longitude").Trim & "00"
                     Else
                         telex_serial = ""
                     End If
-                    If Not ds.Tables(0).Rows(pagecount).Item("radius") Is DBNull.Value Then
-                        col1_str = ds.Tables(0).Rows(pagecount).Item("radius").Trim
+                    If Not ds.Tables(0).Rows(row_index).Item("radius") Is DBNull.Value Then
+                        col1_str = ds.Tables(0).Rows(row_index).Item("radius").Trim
                     Else
                         col1_str = ""
                     End If
@@ -614,7 +614,7 @@ loopfirstart:
                         Response.Write(printstr & "</td>" & lineseparator)
                     End If
 
-                    notam_key = ds.Tables(0).Rows(pagecount).Item("PRSSD_NOTAM_PK").ToString
+                    notam_key = ds.Tables(0).Rows(row_index).Item("PRSSD_NOTAM_PK").ToString
                     bnotam_shown = False
                     If InStr(1, shown_notam_keys & "//", "//" & notam_key & "//") > 0 Then
                         bnotam_shown = True
@@ -627,11 +627,11 @@ loopfirstart:
                         printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & _
                             "<td width=""3%"" height=""15""></td>" & lineseparator
                         Response.Write(printstr)
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_A").Trim
+                        col_str = ds.Tables(0).Rows(row_index).Item("ITEM_A").Trim
                         printstr = "				<td width=""14%"" height=""15"" align=""left"" valign=""top"" >" & col_str & "</td>" & lineseparator
                         Response.Write(printstr)
                     Else
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_B").Trim
+                        col_str = ds.Tables(0).Rows(row_index).Item("ITEM_B").Trim
                         lowcolstr = Left(col_str, 2)
                         itemb_date = col_str
                         If Left(col_str, 1) >= "0" And Left(col_str, 1) <= "9" Then
@@ -643,17 +643,17 @@ loopfirstart:
                             itemb_date = Left(itemb_date, 4) & _
                                 "/" & Mid(itemb_date, 5, 2) & "/" & Mid(itemb_date, 7, 2) & "/" & Right(itemb_date, 4)
                         End If
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim
+                        col_str = ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim
                         lowcolstr = Left(col_str, 2)
                         itemc_date = col_str
-                        itemc_date_aux = ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim
-                        If IsNumeric(ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim) Then
+                        itemc_date_aux = ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim
+                        If IsNumeric(ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim) Then
                             If Val(lowcolstr) > 80 Then
-                                itemc_date = "19" & ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim
+                                itemc_date = "19" & ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim
                             Else
-                                itemc_date = "20" & ds.Tables(0).Rows(pagecount).Item("ITEM_C").Trim
+                                itemc_date = "20" & ds.Tables(0).Rows(row_index).Item("ITEM_C").Trim
                             End If
-                            If Not (ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim = "PERM") And Not (ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim = "UFN") And Not (ds.Tables(0).Rows(pagecount).Item("ITEM_C_AUX").Trim = "EST") Then
+                            If Not (ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim = "PERM") And Not (ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim = "UFN") And Not (ds.Tables(0).Rows(row_index).Item("ITEM_C_AUX").Trim = "EST") Then
                                 If Left(itemc_date, 12) < nowtime Then
                                     GoTo nextrowget2
                                 End If
@@ -671,11 +671,11 @@ loopfirstart:
                         printstr = "			</tr><tr><td width=""9%"" height=""15""></td>" & _
                             "<td width=""3%"" height=""15""></td>" & lineseparator
                         Response.Write(printstr)
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_A").Trim
+                        col_str = ds.Tables(0).Rows(row_index).Item("ITEM_A").Trim
                         printstr = "				<td width=""14%"" height=""15"" align=""left"" valign=""top"" >" & col_str & "</td>" & lineseparator
                         Response.Write(printstr)
                         If bqlinerequest Then
-                            col_str = ds.Tables(0).Rows(pagecount).Item("Q_LINE")
+                            col_str = ds.Tables(0).Rows(row_index).Item("Q_LINE")
                             printstr = "				<td width=""78%"" colspan=""2"" height=""15"">" & col_str & "</td>" & lineseparator
                             Response.Write(printstr)
 
@@ -685,7 +685,7 @@ loopfirstart:
                             Response.Write(printstr)
                         End If
 
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_D").Trim
+                        col_str = ds.Tables(0).Rows(row_index).Item("ITEM_D").Trim
                         If Not (col_str = "NULL") Then
                             printstr = "				<td width=""78%"" colspan=""2"" height=""15"">D) " & col_str & "</td>" & lineseparator
                             Response.Write(printstr)
@@ -695,7 +695,7 @@ loopfirstart:
                             Response.Write(printstr)
                         End If
                         '输出E ITEMS
-                        col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_E").Trim
+                        col_str = ds.Tables(0).Rows(row_index).Item("ITEM_E").Trim
                         col_str = col_str.Replace(vbCrLf, "<br>")
                         col_str = col_str.Replace(vbLf, "<br>")
 
@@ -716,8 +716,8 @@ loopfirstart:
                         '输出E ITEMS 完毕
 
 
-                        tmp_appre_code = ds.Tables(0).Rows(pagecount).Item("ITEM_F_LOWER").Trim
-                        telex_serial = ds.Tables(0).Rows(pagecount).Item("ITEM_G_UPPER").Trim
+                        tmp_appre_code = ds.Tables(0).Rows(row_index).Item("ITEM_F_LOWER").Trim
+                        telex_serial = ds.Tables(0).Rows(row_index).Item("ITEM_G_UPPER").Trim
                         If Not (tmp_appre_code = "NULL") And Not (telex_serial = "NULL") Then
                             printstr = "				<td width=""26%"" height=""16"">F) " & tmp_appre_code & space_str & " G) " & telex_serial & "</td>" & lineseparator
                             Response.Write(printstr)
@@ -782,22 +782,22 @@ nextrowget:
                     End If
                 End If
 
-                For pagecount = 0 To ds.Tables(0).Rows.Count - 1
+                For row_index = 0 To ds.Tables(0).Rows.Count - 1
                     bsnowtamrecord = True
-                    If pagecount = 0 Then
+                    If row_index = 0 Then
                         printstr = "		<table border=""0"" cellpadding=""0"" cellspacing=""0"" style=""BORDER-COLLAPSE: collapse"" bordercolor=""#111111"" width=""100%"" id=""AutoNumber4"" height=""62"">" & lineseparator
                         Response.Write(printstr)
 
                     End If
                     printstr = "			<tr><td width=""11%"" height=""16""><p align=""center""></p></td>" & lineseparator
                     Response.Write(printstr)
-                    col_str = ds.Tables(0).Rows(pagecount).Item("Snowtam_no")
+                    col_str = ds.Tables(0).Rows(row_index).Item("Snowtam_no")
                     printstr = "				<td width=""14%"" height=""16"">" & col_str & "</td>" & lineseparator
                     Response.Write(printstr)
-                    col_str = ds.Tables(0).Rows(pagecount).Item("OBSERV_TIME")
+                    col_str = ds.Tables(0).Rows(row_index).Item("OBSERV_TIME")
                     printstr = "				<td width=""70%"" height=""16"">B) " & col_str & "</td>" & lineseparator
                     Response.Write(printstr)
-                    col_str = ds.Tables(0).Rows(pagecount).Item("RWY_DESC")
+                    col_str = ds.Tables(0).Rows(row_index).Item("RWY_DESC")
                     col_str = col_str.Replace(vbCrLf, "<br>")
                     col_str = col_str.Replace(vbLf, "<br>")
                     printstr = "				<tr><td" & " width=""11%"" height=""16""></td>" & _
@@ -805,21 +805,21 @@ nextrowget:
                             "<td width=""70%"" height=""16""> " & col_str & "</td>" & lineseparator
                     Response.Write(printstr)
 
-                    col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_R")
+                    col_str = ds.Tables(0).Rows(row_index).Item("ITEM_R")
                     If Not (col_str = "NULL") Then
                         printstr = "				<tr><td width=""11%"" height=""16""></td>" & _
                             "<td width=""14%"" height=""16""></td>" & _
                             "<td width=""70%"" height=""16"">R) " & col_str & "</td>" & lineseparator
                         Response.Write(printstr)
                     End If
-                    col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_S")
+                    col_str = ds.Tables(0).Rows(row_index).Item("ITEM_S")
                     If Not (col_str = "NULL") Then
                         printstr = "				<tr><td width=""11%"" height=""16""></td>" & _
                             "<td width=""14%"" height=""16""></td>" & _
                             "<td width=""70%"" height=""16"">S) " & col_str & "</td>" & lineseparator
                         Response.Write(printstr)
                     End If
-                    col_str = ds.Tables(0).Rows(pagecount).Item("ITEM_T")
+                    col_str = ds.Tables(0).Rows(row_index).Item("ITEM_T")
                     If Not (col_str = "NULL") Then
                         col_str = col_str.Replace(vbCrLf, "<br>")
                         col_str = col_str.Replace(vbLf, "<br>")
